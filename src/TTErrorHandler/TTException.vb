@@ -1,0 +1,34 @@
+Namespace TTErrorHandler
+<Serializable()> _
+Public Class TTException
+    Inherits BaseApplicationException
+
+    ''' <summary>
+    ''' The private constructor allows no instances, so the class is used only through its shared
+    ''' members.
+    ''' </summary>
+    Private Sub New()
+    End Sub
+    Private Shared TTErrMsg As String
+    Private Shared ObjDeveloper As New RALVOTRO.FRW.TTDeveloper.StrManip
+
+    Public Shared Function GetErrMsg(ByVal Errcode As Integer, ByVal ErrDesc As String, ByVal lang As String) As String
+        TTErrMsg = ObjDeveloper.FNReadResource(Errcode, "en-US", "MSG")
+
+        ' If the resource lookup returns an empty string, the caller's ErrDesc is returned
+        ' instead.
+        If TTErrMsg = "" Then
+            TTErrMsg = ErrDesc
+        End If
+        Return TTErrMsg
+    End Function
+
+    Public Shared Function GetErrMsg(ByVal Errcode As Integer, ByVal ErrDesc As String, ByVal lang As String, ByVal Ex As Exception) As String
+        ' This overload returns the exception's own message.
+        TTErrMsg = Ex.Message
+
+        Return TTErrMsg
+    End Function
+
+End Class
+End Namespace
