@@ -134,12 +134,13 @@ Namespace TTXMLMessage
                 elemList = root.ChildNodes
                 ' Sized Count + 1, so the last slot is left as Nothing.
                 ReDim colTable(elemList.Count)
-                ' k keeps counting across rows so each key is unique. Fields A and B in row 1
-                ' become "A1" and "B2", and field A in row 2 becomes "A3".
+                ' One Collection per DETAIL row, holding all of its fields. k keeps counting across
+                ' rows so each key is unique. Fields A and B in row 1 become "A1" and "B2", and field
+                ' A in row 2 becomes "A3".
                 k = 1
                 For i = 0 To elemList.Count - 1
+                    colTable(i) = New Collection
                     For j = 0 To elemList.Item(i).ChildNodes.Count - 1
-                        colTable(i) = New Collection
                         colTable(i).Add(elemList.Item(i).ChildNodes.Item(j).InnerText, elemList.Item(i).ChildNodes.Item(j).Name & k)
                         k = k + 1
                     Next
@@ -210,8 +211,8 @@ Namespace TTXMLMessage
                 ReDim colTable(elemList.Count)
                 k = 1
                 For i = 0 To elemList.Count - 1
+                    colTable(i) = New Collection
                     For j = 0 To elemList.Item(i).ChildNodes.Count - 1
-                        colTable(i) = New Collection
                         colTable(i).Add(elemList.Item(i).ChildNodes.Item(j).InnerText, elemList.Item(i).ChildNodes.Item(j).Name & k)
                         k = k + 1
                     Next
