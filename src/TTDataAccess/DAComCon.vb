@@ -11,9 +11,10 @@ Namespace Global.TTDataAccess.FRW.TTDataAccess
             Dim objDBsys As New RALVOTRO.FRW.CBS_Config.CBS_Config
             Dim objDB As New DataAccess
             Dim colParam As New Collection
+            Dim intDBType As Integer = objDBsys.GetDBType
             colParam.Add(strValue)
             ' Any other type, or a failed open, returns an empty DataSet.
-            If objDBsys.GetDBType = DataAccess.UdtDataAccessType.SQL Then
+            If intDBType = DataAccess.UdtDataAccessType.SQL Then
                 Dim cnSQL As New SqlConnection
                 Try
                     If objDB.FuncOpenConnection(objDBsys.GetCnStr, cnSQL) Then
@@ -22,7 +23,7 @@ Namespace Global.TTDataAccess.FRW.TTDataAccess
                 Finally
                     cnSQL.Close()
                 End Try
-            ElseIf objDBsys.GetDBType = DataAccess.UdtDataAccessType.OLE Then
+            ElseIf intDBType = DataAccess.UdtDataAccessType.OLE Then
                 Dim cnOLE As New OleDbConnection
                 Try
                     If objDB.FuncOpenConnection(objDBsys.GetCnStr, cnOLE) Then
