@@ -21,8 +21,9 @@ Public Class clsDenomination
             Dim DS As New DataSet
             Dim intCnt As Integer
             Dim strCyID As String = ""
-            ' StrRtn is a class field, so the status is reset to "0" on every call before the
-            ' lookup runs.
+            ' StrRtn is a class field: each call gives it a new array, so an earlier caller's
+            ' result stays as it was, and the status starts as "0" before the lookup runs.
+            ReDim StrRtn(2)
             StrRtn(0) = "0"
             'Get Common Values 
             ' NO Audit here

@@ -35,7 +35,7 @@ Public Class StrManip
     Function DecToBinary(ByRef innumber As Int32) As String
         Dim strresult As String
         Try
-            While innumber <> 1
+            While innumber > 1
                 strresult = Trim(strresult) & Trim(Str(innumber Mod 2))
                 innumber = Int(innumber / 2)
             End While

@@ -6,6 +6,7 @@ Public Class TTDirectoryServicesComponent
             Dim Root As DirectoryEntry = New DirectoryEntry(ServerName)
             Dim objEntry As DirectoryEntry
             Dim strTemp As String
+            ' strTemp is the group the new user joins, or "user" where there is none.
             If Not GroupName = "" Then
                 If FindGroup(ServerName, GroupName) = True Then
                     strTemp = GroupName
@@ -20,11 +21,14 @@ Public Class TTDirectoryServicesComponent
                 objEntry = Root.Children.Add(UserName, "user")
                 objEntry.Invoke("SetPassword", New Object() {Password})
             ElseIf Password = "" Then
-                objEntry = Root.Children.Add(UserName, strTemp)
+                objEntry = Root.Children.Add(UserName, "user")
             End If
             objEntry.Invoke("Put", New Object() {"fullname", FullName})
             objEntry.Invoke("Put", New Object() {"Description", Description})
             objEntry.CommitChanges()
+            If Not strTemp = "user" Then
+                Root.Children.Find(strTemp, "group").Invoke("Add", New Object() {objEntry.Path.ToString})
+            End If
             Return True
         Catch ex As Exception
             ' Only this number gives False. Every other error is raised again with its number.
@@ -69,6 +73,7 @@ Public Class TTDirectoryServicesComponent
                     objUser.Invoke("SetPassword", New Object() {Password})
                 End If
                 objUser.CommitChanges()
+                ModifyUser = True
             End If
 
         Catch ex As Exception
@@ -127,9 +132,9 @@ Public Class TTDirectoryServicesComponent
                     objUsrSearcher.Filter = ("(SAMAccountName=" & EscapeLdapFilterValue(UserName) & ")")
                     ' The bind with the given credentials happens on this call, so wrong
                     ' credentials raise here and end up in the Catch block. Reaching the next line
-                    ' means the bind and the search did not throw.
+                    ' means the bind and the search did not throw; the group's members are then checked.
                     Dim objUsrResult As SearchResult = objUsrSearcher.FindOne()
-                    FindUser = True
+                    FindUser = FindUser(ServerName, UserName, , GroupName)
                 Else 'group check and user check without password
                     Dim objGrp As DirectoryEntry = objEntry.Children.Find(GroupName)
                     Dim objUsr As Object
@@ -333,6 +338,7 @@ Public Class TTDirectoryServicesComponent
                         Next
                     Next
                 End If
+                colResults.Dispose()
                 UsersList = colUsers
 
             End If
@@ -365,6 +371,7 @@ Public Class TTDirectoryServicesComponent
                 Next
                 GroupsList = colgroups
             End If
+            colResults.Dispose()
         Catch ex As Exception
             Err.Raise(Err.Number)
         End Try

@@ -76,10 +76,10 @@ Namespace TTDraft
                 ' Only the connection for the configured type is closed, so each call leaves no
                 ' connection open.
                 If (P_strType = 0) Then
-                    cnSQL.Close()
+                    If Not cnSQL Is Nothing Then cnSQL.Close()
                     cnSQL = Nothing
                 ElseIf (P_strType = 1) Then
-                    cnOLE.Close()
+                    If Not cnOLE Is Nothing Then cnOLE.Close()
                     cnOLE = Nothing
                 End If
             End Try

@@ -105,10 +105,8 @@ Public Class ErrorHandler
                 ' get the error type text from the entire message string
                 strErrType = Mid(strOptVal, inti + 1)
             Else
-                If strErrMsg = "" Then
-                    strErrMsg = Excep.Message
-                    strErrType = ""
-                End If
+                strErrMsg = Excep.Message
+                strErrType = ""
             End If
 
         End If
@@ -130,11 +128,12 @@ Public Class ErrorHandler
                 strNodeName = "ErrorMsg" & intCount
                 Dim elemRoot As XmlNode = dom.DocumentElement
                 Dim newElem As XmlElement = dom.CreateElement(strNodeName)
-                newElem.InnerText = "<ErrNumber>" & ErrNum & "</ErrNumber>" & vbCrLf & _
-                "<ErrDescription>" & ErrDesc & "</ErrDescription>" & vbCrLf & _
-                "<StackTrace>" & Trace & "</StackTrace>" & vbCrLf & _
-                "<UserName>" & p_strUserName & "</UserName>" & vbCrLf & _
-                "<AppName> " & p_strAppName & " </AppName>" & vbCrLf & _
+                ' The same child elements as the first entry, their values escaped as text.
+                newElem.InnerXml = "<ErrNumber>" & ErrNum & "</ErrNumber>" & vbCrLf & _
+                "<ErrDescription>" & Security.SecurityElement.Escape(ErrDesc) & "</ErrDescription>" & vbCrLf & _
+                "<StackTrace>" & Security.SecurityElement.Escape(Trace) & "</StackTrace>" & vbCrLf & _
+                "<UserName>" & Security.SecurityElement.Escape(p_strUserName) & "</UserName>" & vbCrLf & _
+                "<AppName>" & Security.SecurityElement.Escape(p_strAppName) & "</AppName>" & vbCrLf & _
                 "<Date>" & Now() & "</Date>"
                 elemRoot.InsertAfter(newElem, elemRoot.LastChild)
                 dom.Save(p_strAppPath & "\TTErrors.xml")

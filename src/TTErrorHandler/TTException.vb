@@ -13,7 +13,8 @@ Public Class TTException
     Private Shared ObjDeveloper As New RALVOTRO.FRW.TTDeveloper.StrManip
 
     Public Shared Function GetErrMsg(ByVal Errcode As Integer, ByVal ErrDesc As String, ByVal lang As String) As String
-        TTErrMsg = ObjDeveloper.FNReadResource(Errcode, "en-US", "MSG")
+        Dim TTErrMsg As String
+        TTErrMsg = ObjDeveloper.FNReadResource(Errcode, lang, "MSG")
 
         ' If the resource lookup returns an empty string, the caller's ErrDesc is returned
         ' instead.
@@ -25,6 +26,7 @@ Public Class TTException
 
     Public Shared Function GetErrMsg(ByVal Errcode As Integer, ByVal ErrDesc As String, ByVal lang As String, ByVal Ex As Exception) As String
         ' This overload returns the exception's own message.
+        Dim TTErrMsg As String
         TTErrMsg = Ex.Message
 
         Return TTErrMsg

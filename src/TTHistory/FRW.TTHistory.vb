@@ -73,10 +73,10 @@ Public Class TTHistory
             ' Closes the connection this call opened, even when the query throws. The exception
             ' still reaches the caller.
             If P_strType = 0 Then
-                cnSQL.Close()
+                If Not cnSQL Is Nothing Then cnSQL.Close()
                 cnSQL = Nothing
             ElseIf P_strType = 1 Then
-                cnOLE.Close()
+                If Not cnOLE Is Nothing Then cnOLE.Close()
                 cnOLE = Nothing
             End If
         End Try
@@ -118,10 +118,10 @@ Public Class TTHistory
             Throw
         Finally
             If P_strType = 0 Then
-                cnSQL.Close()
+                If Not cnSQL Is Nothing Then cnSQL.Close()
                 cnSQL = Nothing
             ElseIf P_strType = 1 Then
-                cnOLE.Close()
+                If Not cnOLE Is Nothing Then cnOLE.Close()
                 cnOLE = Nothing
             End If
         End Try

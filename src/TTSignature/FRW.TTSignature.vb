@@ -107,10 +107,10 @@ Public Class TTSignature
 
     Property propStorageType() As String
         Set(ByVal value As String)
-            P_cnStr = value
+            P_StorageType = value
         End Set
         Get
-            propCnnString = P_cnStr
+            Return P_StorageType
         End Get
     End Property
 
@@ -152,11 +152,12 @@ Public Class TTSignature
             Err.Raise(Err.Number)
         Finally
             ' Any DBType other than SQL closes the OLE DB connection.
+            ' File storage opens none, so a connection already let go by an earlier call is skipped.
             If DBType = udtDBType.SQL Then
-                cnSQL.Close()
+                If Not cnSQL Is Nothing Then cnSQL.Close()
                 cnSQL = Nothing
             Else
-                cnOLE.Close()
+                If Not cnOLE Is Nothing Then cnOLE.Close()
                 cnOLE = Nothing
             End If
         End Try

@@ -298,12 +298,12 @@ Namespace TTXMLMessage
             Try
                 strXMLHeader = ""
                 strXMLTable = ""
-                For i = 1 To colHdr.Length - 1
+                For i = 0 To colHdr.Length - 1
                     strXMLHeader = strXMLHeader + "<" + colHdr(i).Item("Name") + ">" + colHdr(i).Item("InnerText") + "</" + colHdr(i).Item("Name") + ">"
                 Next
                 strXMLHeader = "<HEADER>" & strXMLHeader & "</HEADER>"
                 For i = 1 To colTable.Length - 1
-                    strXMLTable = strXMLHeader + "<" + colTable(i).Item("Name") + ">" + colTable(i).Item("InnerText") + "</" + colTable(i).Item("Name") + ">"
+                    strXMLTable = strXMLTable + "<" + colTable(i).Item("Name") + ">" + colTable(i).Item("InnerText") + "</" + colTable(i).Item("Name") + ">"
                 Next
                 strXMLTable = "<DETAIL>" & strXMLTable & "</DETAIL>"
 
@@ -367,7 +367,7 @@ Namespace TTXMLMessage
                 strStringWriter = New StringWriter(sb)
 
                 dsHdr.WriteXml(strStringWriter)
-                strXMLTable = strStringWriter.ToString
+                strXMLHeader = strStringWriter.ToString
 
                 strXML = strXMLHeader & strXMLTable & StrErrMsg
                 Return strXML
@@ -472,7 +472,7 @@ Namespace TTXMLMessage
                             ' CTRLID j is matched to ID j by position only.
                             StrCtrlId = ObjList.Item(j).InnerText
                             StrErrId = ObjIdList.Item(j).InnerText
-                            If StrMsgType = "" Then
+                            If j = 0 Then
                                 StrMsgType = ObjIdList.Item(j).ParentNode.Name
                             Else
                                 StrMsgType = ""

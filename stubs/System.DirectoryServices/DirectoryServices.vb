@@ -273,6 +273,12 @@ Namespace System.DirectoryServices
 
     Public Class SearchResultCollection
         Inherits List(Of SearchResult)
+
+        ''' <summary>
+        ''' The results hold no handles here, so there is nothing to release.
+        ''' </summary>
+        Public Sub Dispose()
+        End Sub
     End Class
 
 End Namespace

@@ -111,13 +111,16 @@ Public Class DataTests
         Dim objSign As New TTSignature.TTSignature
         objSign.propCnnString = New RALVOTRO.FRW.CBS_Config.CBS_Config().GetCnStr()
         objSign.propDBType = TTSignature.TTSignature.udtDBType.OLE
+        objSign.propStorageType = TTSignature.TTSignature.udtStorageType.Database
+        Assert.Equal(CInt(TTSignature.TTSignature.udtStorageType.Database), CInt(objSign.propStorageType))
         objSign.FuncInitComp()
         Dim ds As DataSet = objSign.getSignature(TTSignature.TTSignature.udtStorageType.Database, strCust, , TTSignature.TTSignature.udtDBType.OLE)
         Assert.Equal(2, ds.Tables(0).Rows.Count)
         ds = objSign.getSignature(TTSignature.TTSignature.udtStorageType.Database, strCust, "CA02", TTSignature.TTSignature.udtDBType.OLE)
         Assert.Equal("current", CStr(ds.Tables(0).Rows(0)("Remarks")))
         Assert.Equal(1, ds.Tables(0).Rows.Count)
-        ' File storage reads no database.
+        ' File storage reads no database, however often it is asked.
+        Assert.Equal(0, objSign.getSignature(TTSignature.TTSignature.udtStorageType.File, strCust).Tables.Count)
         Assert.Equal(0, objSign.getSignature(TTSignature.TTSignature.udtStorageType.File, strCust).Tables.Count)
     End Sub
 

@@ -23,18 +23,22 @@ Public Class DirectoryTests
     Public Sub UserIsCreatedModifiedAndDeleted()
         Assert.True(objDir.CreateUser(strServer, "asha", "Asha Rao", "Teller", , "pw1"))
         Assert.False(objDir.CreateUser(strServer, "ASHA", "Another Asha"))
-        objDir.ModifyUser(strServer, "asha", Password:="pw2")
+        Assert.True(objDir.ModifyUser(strServer, "asha", Password:="pw2"))
         Assert.True(objDir.FindUser(strServer, "asha", "pw2"))
         Assert.False(objDir.FindUser(strServer, "asha", "pw1"))
         Assert.True(objDir.DeleteUser(strServer, "asha"))
         Assert.False(objDir.FindUser(strServer, "asha"))
         Assert.False(objDir.DeleteUser(strServer, "asha"))
+        ' A user created into a group is made a user and joins the group.
+        objDir.CreateGroup(strServer, "tellers")
+        Assert.True(objDir.CreateUser(strServer, "ben", , , "tellers"))
+        Assert.True(objDir.FindUser(strServer, "ben", , "tellers"))
     End Sub
 
     <Fact>
     Public Sub UserIsFoundByNamePasswordAndGroupAndItsDetailsRead()
         objDir.CreateUser(strServer, "asha", "Asha Rao", "Teller", , "pw1")
-        objDir.CreateUser(strServer, "ben", "Ben Ng", "Clerk")
+        objDir.CreateUser(strServer, "ben", "Ben Ng", "Clerk", , "pw2")
         objDir.CreateGroup(strServer, "tellers")
         objDir.ModifyGroup(strServer, "tellers", , Users("asha"))
         Assert.True(objDir.FindUser(strServer, "asha"))
@@ -43,6 +47,9 @@ Public Class DirectoryTests
         Assert.False(objDir.FindUser(strServer, "carl", "pw1"))
         Assert.True(objDir.FindUser(strServer, "asha", , "tellers"))
         Assert.False(objDir.FindUser(strServer, "ben", , "tellers"))
+        ' With a password the user must still be a member of the group.
+        Assert.True(objDir.FindUser(strServer, "asha", "pw1", "tellers"))
+        Assert.False(objDir.FindUser(strServer, "ben", "pw2", "tellers"))
         Assert.Equal(New String() {"Asha Rao", "Teller"}, objDir.getUserDetails(strServer, "asha").Cast(Of String)())
         Assert.Null(objDir.getUserDetails(strServer, "carl"))
     End Sub

@@ -23,6 +23,13 @@ Public Class ErrorTests
     <Fact>
     Public Sub ErrorNumberWithoutCustomTextKeepsTheExceptionsMessage()
         Dim objErr As New ErrorHandler
+        Dim intZero As Integer = 0
+        Try
+            intZero = 1 \ intZero
+        Catch ex As Exception
+            objErr.FuncErrDesc(ex)
+        End Try
+        ' The text and type of the earlier, customised error are not kept.
         Try
             Throw New FileNotFoundException("Statement file is missing.")
         Catch ex As Exception
@@ -53,7 +60,8 @@ Public Class ErrorTests
         Assert.Equal(2, xmlLog.DocumentElement.ChildNodes.Count)
         Assert.Equal("11", xmlLog.SelectSingleNode("/ErrorLog/ErrorMsg1/ErrNumber").InnerText)
         Assert.Equal("u1", xmlLog.SelectSingleNode("/ErrorLog/ErrorMsg1/UserName").InnerText)
-        Assert.Contains("<ErrDescription>Type mismatch</ErrDescription>", xmlLog.SelectSingleNode("/ErrorLog/ErrorMsg2").InnerText)
+        Assert.Equal("Type mismatch", xmlLog.SelectSingleNode("/ErrorLog/ErrorMsg2/ErrDescription").InnerText)
+        Assert.Equal("Teller", xmlLog.SelectSingleNode("/ErrorLog/ErrorMsg2/AppName").InnerText)
     End Sub
 
     <Fact>

@@ -15,6 +15,7 @@ Public Class TextTests
     <Fact>
     Public Sub BinaryHelpersConvertAndRotate()
         Assert.Equal("1100001", objDev.DecToBinary(97))
+        Assert.Equal("0", objDev.DecToBinary(0))
         Assert.Equal(97, objDev.BinaryToDec("1100001"))
         Assert.Equal("1000011", objDev.LShift("1100001"))
         Assert.Equal("1100001", objDev.RShift("1000011"))
