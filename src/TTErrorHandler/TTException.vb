@@ -9,7 +9,6 @@ Public Class TTException
     ''' </summary>
     Private Sub New()
     End Sub
-    Private Shared TTErrMsg As String
     Private Shared ObjDeveloper As New RALVOTRO.FRW.TTDeveloper.StrManip
 
     Public Shared Function GetErrMsg(ByVal Errcode As Integer, ByVal ErrDesc As String, ByVal lang As String) As String
