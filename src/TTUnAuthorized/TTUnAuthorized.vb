@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 Imports System.Data.OleDb
 Imports TTDataAccess.FRW.TTDataAccess
-Imports RALVOTRO.FRW.TTErrorHandler.CBSErrorHandler
+Imports RALVOTRO.FRW.TTErrorHandler.ErrorHandler
 Imports RALVOTRO.FRW.CBS_Config.CBS_Config
 Imports RALVOTRO.FRW.TTDeveloper.StrManip
 Imports RALVOTRO.FRW.TTXMLMessage.clsXMLMessage
