@@ -77,8 +77,6 @@ Namespace TTXMLMessage
         Public Function FuncGetXMLString(ByVal strXMLString As String, ByRef dsHdr As System.Data.DataSet, ByRef dsTable As System.Data.DataSet, ByRef StrErrMsg As String)
             Try
                 Dim strStringReader As StringReader
-                Dim dtrow As DataRow
-                Dim dttable As DataTable
 
                 dsHdr = New DataSet
                 dsTable = New DataSet
@@ -266,9 +264,6 @@ Namespace TTXMLMessage
             Try
                 Dim sb As StringBuilder
                 Dim strStringWriter As StringWriter
-                Dim strHeader As String
-                Dim strTable As String
-                Dim strXML As String
 
                 sb = New StringBuilder
                 strStringWriter = New StringWriter(sb)
@@ -284,9 +279,7 @@ Namespace TTXMLMessage
 
                 ' Each DataSet is written under a root tag equal to its DataSetName. The readers
                 ' find HEADER and DETAIL only if the DataSets carry those names.
-                strXML = strXMLHeader & strXMLTable & StrErrMsg
-
-                Return strXML
+                Return strXMLHeader & strXMLTable & StrErrMsg
 
             Catch Ex As Exception
                 Throw
@@ -319,7 +312,6 @@ Namespace TTXMLMessage
             Try
                 Dim sb As StringBuilder
                 Dim strStringWriter As StringWriter
-                Dim strXML As String
 
 
                 sb = New StringBuilder
@@ -339,8 +331,7 @@ Namespace TTXMLMessage
                 dsTable.WriteXml(strStringWriter)
                 strXMLTable = strStringWriter.ToString
 
-                strXML = strXMLHeader & strXMLTable & StrErrMsg
-                Return strXML
+                Return strXMLHeader & strXMLTable & StrErrMsg
 
             Catch Ex As Exception
                 Throw
@@ -352,7 +343,6 @@ Namespace TTXMLMessage
             Try
                 Dim sb As StringBuilder
                 Dim strStringWriter As StringWriter
-                Dim strXML As String
 
 
                 sb = New StringBuilder
@@ -369,8 +359,7 @@ Namespace TTXMLMessage
                 dsHdr.WriteXml(strStringWriter)
                 strXMLHeader = strStringWriter.ToString
 
-                strXML = strXMLHeader & strXMLTable & StrErrMsg
-                Return strXML
+                Return strXMLHeader & strXMLTable & StrErrMsg
 
             Catch Ex As Exception
                 Throw
@@ -381,8 +370,8 @@ Namespace TTXMLMessage
             Try
                 Dim ObjDom As New Xml.XmlDocument
                 Dim XmlElem As XmlElement
-                Dim ParentNode, NewNode As XmlNode
-                Dim StrErrMsg, StrErrType As String
+                Dim ParentNode As XmlNode
+                Dim StrErrType As String
                 ObjDom.XmlResolver = Nothing
 
                 ' Empty or whitespace input returns Nothing.
@@ -422,8 +411,7 @@ Namespace TTXMLMessage
 
                     End If
 
-                    StrErrMsg = ObjDom.InnerXml
-                    Return StrErrMsg
+                    Return ObjDom.InnerXml
                 End If
             Catch ex As Exception
                 Throw
@@ -450,7 +438,7 @@ Namespace TTXMLMessage
             Try
                 Dim I As Integer
                 Dim ObjList, ObjIdList As XmlNodeList
-                Dim StrMsg, StrCtrlId, StrErrId, StrErrMsg, StrMsgType As String
+                Dim StrCtrlId, StrErrId, StrErrMsg, StrMsgType As String
                 Dim objDom As New Xml.XmlDocument
                 Dim XmlElem As XmlElement, XmlNode As XmlNode
                 Dim StrTmpMsg As String
