@@ -237,21 +237,20 @@ Namespace TTXMLMessage
                 strStringWriter = New StringWriter(sb)
 
                 dsXML.WriteXml(strStringWriter)
-                strHeader = strStringWriter.ToString
+                strXML = strStringWriter.ToString
                 ' Skips the first 12 characters, which is the length of "<NewDataSet>", the root
                 ' tag WriteXml writes for a DataSet with the default name. That is the name the
                 ' first FuncGetXMLString overload produces.
-                strTable = Mid(strHeader, 13, InStr(strHeader, "<TABLE>") - 13)
+                strHeader = Mid(strXML, 13, InStr(strXML, "<TABLE>") - 13)
 
-                intTable = Len(strHeader) - Len(strTable)
+                intTable = Len(strXML) - Len(strHeader)
                 ' Each TABLE row is written as its own <TABLE> element. So DETAIL ends up holding
                 ' one element per row, which is the shape the first overload reads back.
-                strXML = Mid(strHeader, InStr(strHeader, "<TABLE>"), intTable)
+                strTable = Mid(strXML, InStr(strXML, "<TABLE>"), intTable)
                 ' Drops the last 14 characters so the closing root tag written by WriteXml does
                 ' not end up inside DETAIL.
-                strXML = Mid(strXML, 1, Len(strXML) - 14)
-                strHeader = strTable & "<DETAIL>" & strXML & "</DETAIL>"
-                Return strHeader
+                strTable = Mid(strTable, 1, Len(strTable) - 14)
+                Return strHeader & "<DETAIL>" & strTable & "</DETAIL>"
 
             Catch Ex As Exception
                 Throw
