@@ -99,11 +99,11 @@ Public Class ErrorHandler
             If strOptVal <> "" Then
 
                 ' get the position of "|" delimiter in the string
-                Dim inti As String = InStr(strOptVal, "|", CompareMethod.Text)
+                Dim intPos As Integer = InStr(strOptVal, "|", CompareMethod.Text)
                 ' get the error text from the entire message string
-                strErrMsg = Left(strOptVal, inti - 1)
+                strErrMsg = Left(strOptVal, intPos - 1)
                 ' get the error type text from the entire message string
-                strErrType = Mid(strOptVal, inti + 1)
+                strErrType = Mid(strOptVal, intPos + 1)
             Else
                 strErrMsg = Excep.Message
                 strErrType = ""
