@@ -25,10 +25,7 @@ Public Class TTException
 
     Public Shared Function GetErrMsg(ByVal Errcode As Integer, ByVal ErrDesc As String, ByVal lang As String, ByVal Ex As Exception) As String
         ' This overload returns the exception's own message.
-        Dim TTErrMsg As String
-        TTErrMsg = Ex.Message
-
-        Return TTErrMsg
+        Return Ex.Message
     End Function
 
 End Class
