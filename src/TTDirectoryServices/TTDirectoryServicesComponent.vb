@@ -27,7 +27,7 @@ Public Class TTDirectoryServicesComponent
             objEntry.Invoke("Put", New Object() {"Description", Description})
             objEntry.CommitChanges()
             If Not strTemp = "user" Then
-                Root.Children.Find(strTemp, "group").Invoke("Add", New Object() {objEntry.Path.ToString})
+                Root.Children.Find(strTemp, "group").Invoke("Add", New Object() {objEntry.Path})
             End If
             Return True
         Catch ex As Exception
@@ -242,7 +242,7 @@ Public Class TTDirectoryServicesComponent
                     ' and all the adds are saved by the single CommitChanges below.
                     For i = 1 To colUsersList.Count
                         objUserEntry = objEntry.Children.Find(colUsersList.Item(i))
-                        objGroup.Invoke("Add", New Object() {objUserEntry.Path.ToString})
+                        objGroup.Invoke("Add", New Object() {objUserEntry.Path})
                     Next i
                 End If
                 objGroup.CommitChanges()
@@ -276,7 +276,7 @@ Public Class TTDirectoryServicesComponent
                         If FindUser(ServerName, colUserList.Item(i), , GroupName) = True Then
                             objUserEntry = objServerEntry.Children.Find(colUserList.Item(i))
 
-                            objGroupEntry.Invoke("Remove", New Object() {objUserEntry.Path.ToString})
+                            objGroupEntry.Invoke("Remove", New Object() {objUserEntry.Path})
                             ' The result reflects only the last user in the list. Example: with
                             ' {a, b}, where a is a member and b is not, the result is False even
                             ' though a was removed.
