@@ -206,14 +206,14 @@ Public Class clsDAL_SeqCreator
             ' With a maximum of 100, a value of 100 is still returned and 101 gives the error
             ' message.
             If CurrentVal <= IntMax Then
-                colNextVal.Add(strPrefix & CStr(CurrentVal) & strSufix, "Value")
-                colNextVal.Add((CurrentVal), "ClientVal")
+                colNextVal.Add(strPrefix & CurrentVal & strSufix, "Value")
+                colNextVal.Add(CurrentVal, "ClientVal")
                 colNextVal.Add("", "ErrMsg")
             Else
                 ' Any value is accepted when there is no maximum.
                 If IntMax = 0 Then
-                    colNextVal.Add(strPrefix & CStr(CurrentVal) & strSufix, "Value")
-                    colNextVal.Add((CurrentVal), "ClientVal")
+                    colNextVal.Add(strPrefix & CurrentVal & strSufix, "Value")
+                    colNextVal.Add(CurrentVal, "ClientVal")
                     colNextVal.Add("", "ErrMsg")
                 Else
                     If CurrentVal > IntMax Then
@@ -223,7 +223,7 @@ Public Class clsDAL_SeqCreator
                         colNextVal.Add("Maximum Value Exceeded", "ErrMsg")
                     Else
                         colNextVal.Add(strPrefix & colDisplay.Item(0).Item("currentval") & strSufix, "Value")
-                        colNextVal.Add((CurrentVal), "ClientVal")
+                        colNextVal.Add(CurrentVal, "ClientVal")
                         colNextVal.Add("", "ErrMsg")
                     End If
                 End If
@@ -293,13 +293,13 @@ Public Class clsDAL_SeqCreator
             ' The caller's prefix and suffix replace the stored ones here. The stored columns four
             ' and five are not read.
             If CurrentVal <= IntMax Then
-                colNextVal.Add(strPrefixVal & CStr(CurrentVal) & strsuffixVal, "Value")
-                colNextVal.Add((CurrentVal), "ClientVal")
+                colNextVal.Add(strPrefixVal & CurrentVal & strsuffixVal, "Value")
+                colNextVal.Add(CurrentVal, "ClientVal")
                 colNextVal.Add("", "ErrMsg")
             Else
                 If IntMax = 0 Then
-                    colNextVal.Add(strPrefixVal & CStr(CurrentVal) & strsuffixVal, "Value")
-                    colNextVal.Add((CurrentVal), "ClientVal")
+                    colNextVal.Add(strPrefixVal & CurrentVal & strsuffixVal, "Value")
+                    colNextVal.Add(CurrentVal, "ClientVal")
                     colNextVal.Add("", "ErrMsg")
                 Else
                     If CurrentVal > IntMax Then
@@ -307,7 +307,7 @@ Public Class clsDAL_SeqCreator
                         colNextVal.Add("Maximum Value Exceeded", "ErrMsg")
                     Else
                         colNextVal.Add(strPrefixVal & colDisplay.Item(0).Item("currentval") & strsuffixVal, "Value")
-                        colNextVal.Add((CurrentVal), "ClientVal")
+                        colNextVal.Add(CurrentVal, "ClientVal")
                         colNextVal.Add("", "ErrMsg")
                     End If
                 End If
