@@ -54,14 +54,14 @@ Namespace TTDraft
                 With objDB
                     ' Type 0 is SQL Server and 1 is OLE DB. Any other value, or a failed open,
                     ' returns the empty DataSet created above.
-                    If (P_strType = 0) Then
+                    If (P_strType = DataAccess.UdtDataAccessType.SQL) Then
                         ' A fresh connection is needed because the Finally block of the previous
                         ' call closes this field and sets it to Nothing.
                         cnSQL = New SqlConnection
                         If .FuncOpenConnection(P_cnStr, cnSQL) Then
                             DSobjSel = .FuncSPRtnDS(cnSQL, "GetDraftByDate", colparam)
                         End If
-                    ElseIf (P_strType = 1) Then
+                    ElseIf (P_strType = DataAccess.UdtDataAccessType.OLE) Then
                         cnOLE = New OleDbConnection
                         If .FuncOpenConnection(P_cnStr, cnOLE) Then
                             DSobjSel = .FuncSPRtnDS(cnOLE, "GetDraftByDate", colparam)
@@ -75,10 +75,10 @@ Namespace TTDraft
                 DSobj = Nothing
                 ' Only the connection for the configured type is closed, so each call leaves no
                 ' connection open.
-                If (P_strType = 0) Then
+                If (P_strType = DataAccess.UdtDataAccessType.SQL) Then
                     If Not cnSQL Is Nothing Then cnSQL.Close()
                     cnSQL = Nothing
-                ElseIf (P_strType = 1) Then
+                ElseIf (P_strType = DataAccess.UdtDataAccessType.OLE) Then
                     If Not cnOLE Is Nothing Then cnOLE.Close()
                     cnOLE = Nothing
                 End If

@@ -2,6 +2,7 @@ Imports System
 Imports System.Data
 Imports System.Data.SqlClient
 Imports System.Data.OleDb
+Imports TTDataAccess.FRW.TTDataAccess
 
 Namespace TTHistory
 ''' <summary>
@@ -54,12 +55,12 @@ Public Class TTHistory
             With objDB
                 ' Type 0 uses SqlConnection and 1 uses OleDbConnection. Any other value runs no
                 ' query and returns the empty DataSet.
-                If P_strType = 0 Then
+                If P_strType = DataAccess.UdtDataAccessType.SQL Then
                     cnSQL = New SqlConnection
                     If .FuncOpenConnection(P_cnStr, cnSQL) Then
                         DSobj = .FuncSPRtnDS(cnSQL, "sGetPKID", colparam)
                     End If
-                ElseIf P_strType = 1 Then
+                ElseIf P_strType = DataAccess.UdtDataAccessType.OLE Then
                     cnOLE = New OleDbConnection
                     If .FuncOpenConnection(P_cnStr, cnOLE) Then
                         DSobj = .FuncSPRtnDS(cnOLE, "sGetPKID", colparam)
@@ -72,10 +73,10 @@ Public Class TTHistory
         Finally
             ' Closes the connection this call opened, even when the query throws. The exception
             ' still reaches the caller.
-            If P_strType = 0 Then
+            If P_strType = DataAccess.UdtDataAccessType.SQL Then
                 If Not cnSQL Is Nothing Then cnSQL.Close()
                 cnSQL = Nothing
-            ElseIf P_strType = 1 Then
+            ElseIf P_strType = DataAccess.UdtDataAccessType.OLE Then
                 If Not cnOLE Is Nothing Then cnOLE.Close()
                 cnOLE = Nothing
             End If
@@ -91,12 +92,12 @@ Public Class TTHistory
             colparam.Add(Pk_ID)
             FuncInitComp()
             With objDB
-                If P_strType = 0 Then
+                If P_strType = DataAccess.UdtDataAccessType.SQL Then
                     cnSQL = New SqlConnection
                     If .FuncOpenConnection(P_cnStr, cnSQL) Then
                         DSobj = .FuncSPRtnDS(cnSQL, "SAM_SGETHIST", colparam)
                     End If
-                ElseIf P_strType = 1 Then
+                ElseIf P_strType = DataAccess.UdtDataAccessType.OLE Then
                     cnOLE = New OleDbConnection
                     If .FuncOpenConnection(P_cnStr, cnOLE) Then
                         DSobj = .FuncSPRtnDS(cnOLE, "SAM_SGETHIST", colparam)
@@ -117,10 +118,10 @@ Public Class TTHistory
         Catch ex As Exception
             Throw
         Finally
-            If P_strType = 0 Then
+            If P_strType = DataAccess.UdtDataAccessType.SQL Then
                 If Not cnSQL Is Nothing Then cnSQL.Close()
                 cnSQL = Nothing
-            ElseIf P_strType = 1 Then
+            ElseIf P_strType = DataAccess.UdtDataAccessType.OLE Then
                 If Not cnOLE Is Nothing Then cnOLE.Close()
                 cnOLE = Nothing
             End If

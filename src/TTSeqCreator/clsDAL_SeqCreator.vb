@@ -52,7 +52,7 @@ Public Class clsDAL_SeqCreator
             colparam.Add(strPurpose)
             colparam.Add(StrLocation)
             ' Create connection 
-            If P_strType = 0 Then ' SQL
+            If P_strType = DataAccess.UdtDataAccessType.SQL Then
                 cnSQL = New SqlConnection
                 If objDB.FuncOpenConnection(P_cnStr, cnSQL) = True Then    'Connection with SQL is successful
                     DSobj = objDB.FuncSPRtnDS(cnSQL, "SeqInit_GetCurrentValue", colparam)
@@ -63,7 +63,7 @@ Public Class clsDAL_SeqCreator
                         colCurVal.Add("", "Changed")
                     End If
                 End If
-            ElseIf P_strType = 1 Then ' OLEDB
+            ElseIf P_strType = DataAccess.UdtDataAccessType.OLE Then
                 cnOLE = New OleDbConnection
                 If objDB.FuncOpenConnection(P_cnStr, cnOLE) = True Then    'Connection with OLEDB is successful
                     DSobj = objDB.FuncSPRtnDS(cnOLE, "SeqInit_GetCurrentValue", colparam)
@@ -79,7 +79,7 @@ Public Class clsDAL_SeqCreator
         Finally
             ' The connection is closed even when the call throws. The type code chooses which
             ' connection to close.
-            If P_strType = 0 Then
+            If P_strType = DataAccess.UdtDataAccessType.SQL Then
                 cnSQL.Close()
                 drSqlRead = Nothing
             Else
@@ -103,7 +103,7 @@ Public Class clsDAL_SeqCreator
             colparam.Add(StrLocation)
 
             ' Create connection 
-            If P_strType = 0 Then ' SQL
+            If P_strType = DataAccess.UdtDataAccessType.SQL Then
                 cnSQL = New SqlConnection
                 If objDB.FuncOpenConnection(P_cnStr, cnSQL) = True Then    'Connection with SQL is successful
                     DSobj = objDB.FuncSPRtnDS(cnSQL, "SeqInit_GetCurrentValue", colparam)
@@ -112,7 +112,7 @@ Public Class clsDAL_SeqCreator
                         colCurVal.Add("", "Changed")
                     End If
                 End If
-            ElseIf P_strType = 1 Then ' OLEDB
+            ElseIf P_strType = DataAccess.UdtDataAccessType.OLE Then
                 cnOLE = New OleDbConnection
                 If objDB.FuncOpenConnection(P_cnStr, cnOLE) = True Then    'Connection with OLEDB is successful
                     DSobj = objDB.FuncSPRtnDS(cnOLE, "SeqInit_GetCurrentValue", colparam)
@@ -126,7 +126,7 @@ Public Class clsDAL_SeqCreator
         Catch ex As Exception
             Throw
         Finally
-            If P_strType = 0 Then
+            If P_strType = DataAccess.UdtDataAccessType.SQL Then
                 cnSQL.Close()
                 drSqlRead = Nothing
             Else
@@ -153,7 +153,7 @@ Public Class clsDAL_SeqCreator
             colparam.Add(strPurpose)
             colparam.Add(StrLocation)
             ' Create connection 
-            If P_strType = 0 Then ' SQL
+            If P_strType = DataAccess.UdtDataAccessType.SQL Then
                 cnSQL = New SqlConnection
                 If objDB.FuncOpenConnection(P_cnStr, cnSQL) = True Then    'Connection with SQL is successful
                     DSobj = objDB.FuncSPRtnDS(cnSQL, "SeqInit_GetCurrentValue", colparam)
@@ -163,7 +163,7 @@ Public Class clsDAL_SeqCreator
                         Next lngRows
                     End If
                 End If
-            ElseIf P_strType = 1 Then ' OLEDB
+            ElseIf P_strType = DataAccess.UdtDataAccessType.OLE Then
                 cnOLE = New OleDbConnection
                 If objDB.FuncOpenConnection(P_cnStr, cnOLE) = True Then    'Connection with OLEDB is successful
                     DSobj = objDB.FuncSPRtnDS(cnOLE, "SeqInit_GetCurrentValue", colparam)
@@ -232,7 +232,7 @@ Public Class clsDAL_SeqCreator
         Catch ex As Exception
             Throw
         Finally
-            If P_strType = 0 Then
+            If P_strType = DataAccess.UdtDataAccessType.SQL Then
                 cnSQL.Close()
                 drSqlRead = Nothing
             Else
@@ -256,7 +256,7 @@ Public Class clsDAL_SeqCreator
             colparam.Add(strPurpose)
             colparam.Add(StrLocation)
             ' Create connection 
-            If P_strType = 0 Then ' SQL
+            If P_strType = DataAccess.UdtDataAccessType.SQL Then
                 cnSQL = New SqlConnection
                 If objDB.FuncOpenConnection(P_cnStr, cnSQL) = True Then    'Connection with SQL is successful
                     DSobj = objDB.FuncSPRtnDS(cnSQL, "SeqInit_GetCurrentValue", colparam)
@@ -266,7 +266,7 @@ Public Class clsDAL_SeqCreator
                         Next lngRows
                     End If
                 End If
-            ElseIf P_strType = 1 Then ' OLEDB
+            ElseIf P_strType = DataAccess.UdtDataAccessType.OLE Then
                 cnOLE = New OleDbConnection
                 If objDB.FuncOpenConnection(P_cnStr, cnOLE) = True Then    'Connection with OLEDB is successful
                     DSobj = objDB.FuncSPRtnDS(cnOLE, "SeqInit_GetCurrentValue", colparam)
@@ -316,7 +316,7 @@ Public Class clsDAL_SeqCreator
         Catch ex As Exception
             Throw
         Finally
-            If P_strType = 0 Then
+            If P_strType = DataAccess.UdtDataAccessType.SQL Then
                 cnSQL.Close()
                 drSqlRead = Nothing
             Else
