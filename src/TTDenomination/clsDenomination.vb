@@ -17,7 +17,6 @@ Public Class clsDenomination
 #Region "Public functions"
     Public Function FnGetCyID(ByVal strUnqID As String) As String()
         Try
-            Dim arrParam, arrValue As New Collection
             Dim DS As New DataSet
             Dim intCnt As Integer
             Dim strCyID As String = ""

@@ -133,7 +133,7 @@ Public Class TTDirectoryServicesComponent
                     ' The bind with the given credentials happens on this call, so wrong
                     ' credentials raise here and end up in the Catch block. Reaching the next line
                     ' means the bind and the search did not throw; the group's members are then checked.
-                    Dim objUsrResult As SearchResult = objUsrSearcher.FindOne()
+                    objUsrSearcher.FindOne()
                     FindUser = FindUser(ServerName, UserName, , GroupName)
                 Else 'group check and user check without password
                     Dim objGrp As DirectoryEntry = objEntry.Children.Find(GroupName)
@@ -158,7 +158,7 @@ Public Class TTDirectoryServicesComponent
                     Dim objUsr As DirectoryEntry = New DirectoryEntry(ServerName, UserName, Password)
                     Dim objUsrSearcher As DirectorySearcher = New DirectorySearcher(objUsr)
                     objUsrSearcher.Filter = ("(SAMAccountName=" & EscapeLdapFilterValue(UserName) & ")")
-                    Dim objUsrResult As SearchResult = objUsrSearcher.FindOne()
+                    objUsrSearcher.FindOne()
                     FindUser = True
 
                 Else
@@ -349,8 +349,6 @@ Public Class TTDirectoryServicesComponent
 
     Public Function GroupsList(ByVal ServerName As String) As Collection
         Try
-            Dim Root As DirectoryEntry = New DirectoryEntry(ServerName)
-
             Dim colgroups As New Collection
             Dim objGroupSearch As DirectoryEntry = New DirectoryEntry(ServerName)
 

@@ -121,7 +121,6 @@ Public Class TTSignature
     Public Function getSignature(ByVal StorageType As udtStorageType, ByVal CustID As String, Optional ByVal AccID As String = "", Optional ByVal DBType As udtDBType = udtDBType.SQL) As DataSet
         Try
             Dim colparam As New Collection
-            Dim colout As New Collection
             Dim DSobj As New DataSet
             colparam.Add(CustID)
             colparam.Add(AccID)

@@ -368,7 +368,6 @@ Namespace TTXMLMessage
         Public Function FuncAppendMessage(ByVal StrXML As String, ByVal StrMsgId As String, ByVal StrMsgType As String, Optional ByVal StrMsgValue As String = "", Optional ByVal StrCtrlId As String = "") As String
             Try
                 Dim ObjDom As New Xml.XmlDocument
-                Dim XmlElem As XmlElement
                 Dim ParentNode As XmlNode
                 Dim StrErrType As String
                 ObjDom.XmlResolver = Nothing
@@ -376,7 +375,6 @@ Namespace TTXMLMessage
                 ' Empty or whitespace input returns Nothing.
                 If StrXML.Trim <> "" Then
                     ObjDom.LoadXml(StrXML)
-                    XmlElem = ObjDom.DocumentElement()
 
                     ' The path is absolute, so StrXML must have ERRMSG as its document element.
                     ' StrMsgType becomes both an XPath step and an element name, so it must be a
