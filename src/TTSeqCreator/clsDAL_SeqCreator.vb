@@ -158,9 +158,9 @@ Public Class clsDAL_SeqCreator
                 If objDB.FuncOpenConnection(P_cnStr, cnSQL) = True Then    'Connection with SQL is successful
                     DSobj = objDB.FuncSPRtnDS(cnSQL, "SeqInit_GetCurrentValue", colparam)
                     If DSobj.Tables(0).Rows.Count > 0 Then
-                        For lngRows = 0 To DSobj.Tables(0).Columns.Count - 1
-                            colDisplay.Add(DSobj.Tables(0).Rows(0).Item(lngRows))
-                        Next lngRows
+                        For lngCols = 0 To DSobj.Tables(0).Columns.Count - 1
+                            colDisplay.Add(DSobj.Tables(0).Rows(0).Item(lngCols))
+                        Next lngCols
                     End If
                 End If
             ElseIf P_strType = DataAccess.UdtDataAccessType.OLE Then
@@ -168,9 +168,9 @@ Public Class clsDAL_SeqCreator
                 If objDB.FuncOpenConnection(P_cnStr, cnOLE) = True Then    'Connection with OLEDB is successful
                     DSobj = objDB.FuncSPRtnDS(cnOLE, "SeqInit_GetCurrentValue", colparam)
                     If DSobj.Tables(0).Rows.Count > 0 Then
-                        For lngRows = 0 To DSobj.Tables(0).Columns.Count - 1
-                            colDisplay.Add(DSobj.Tables(0).Rows(0).Item(lngRows))
-                        Next lngRows
+                        For lngCols = 0 To DSobj.Tables(0).Columns.Count - 1
+                            colDisplay.Add(DSobj.Tables(0).Rows(0).Item(lngCols))
+                        Next lngCols
                     End If
                 End If
             End If
@@ -261,9 +261,9 @@ Public Class clsDAL_SeqCreator
                 If objDB.FuncOpenConnection(P_cnStr, cnSQL) = True Then    'Connection with SQL is successful
                     DSobj = objDB.FuncSPRtnDS(cnSQL, "SeqInit_GetCurrentValue", colparam)
                     If DSobj.Tables(0).Rows.Count > 0 Then
-                        For lngRows = 0 To DSobj.Tables(0).Columns.Count - 1
-                            colDisplay.Add(DSobj.Tables(0).Rows(0).Item(lngRows))
-                        Next lngRows
+                        For lngCols = 0 To DSobj.Tables(0).Columns.Count - 1
+                            colDisplay.Add(DSobj.Tables(0).Rows(0).Item(lngCols))
+                        Next lngCols
                     End If
                 End If
             ElseIf P_strType = DataAccess.UdtDataAccessType.OLE Then
@@ -271,9 +271,9 @@ Public Class clsDAL_SeqCreator
                 If objDB.FuncOpenConnection(P_cnStr, cnOLE) = True Then    'Connection with OLEDB is successful
                     DSobj = objDB.FuncSPRtnDS(cnOLE, "SeqInit_GetCurrentValue", colparam)
                     If DSobj.Tables(0).Rows.Count > 0 Then
-                        For lngRows = 0 To DSobj.Tables(0).Columns.Count - 1
-                            colDisplay.Add(DSobj.Tables(0).Rows(0).Item(lngRows))
-                        Next lngRows
+                        For lngCols = 0 To DSobj.Tables(0).Columns.Count - 1
+                            colDisplay.Add(DSobj.Tables(0).Rows(0).Item(lngCols))
+                        Next lngCols
                     End If
                 End If
             End If
