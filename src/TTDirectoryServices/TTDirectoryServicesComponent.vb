@@ -5,16 +5,16 @@ Public Class TTDirectoryServicesComponent
         Try
             Dim Root As DirectoryEntry = New DirectoryEntry(ServerName)
             Dim objEntry As DirectoryEntry
-            Dim strTemp As String
-            ' strTemp is the group the new user joins, or "user" where there is none.
+            Dim strGroup As String
+            ' strGroup is the group the new user joins, or "user" where there is none.
             If Not GroupName = "" Then
                 If FindGroup(ServerName, GroupName) = True Then
-                    strTemp = GroupName
+                    strGroup = GroupName
                 Else
-                    strTemp = "user"
+                    strGroup = "user"
                 End If
             Else
-                strTemp = "user"
+                strGroup = "user"
             End If
 
             If Not Password = "" Then
@@ -26,8 +26,8 @@ Public Class TTDirectoryServicesComponent
             objEntry.Invoke("Put", New Object() {"fullname", FullName})
             objEntry.Invoke("Put", New Object() {"Description", Description})
             objEntry.CommitChanges()
-            If Not strTemp = "user" Then
-                Root.Children.Find(strTemp, "group").Invoke("Add", New Object() {objEntry.Path})
+            If Not strGroup = "user" Then
+                Root.Children.Find(strGroup, "group").Invoke("Add", New Object() {objEntry.Path})
             End If
             Return True
         Catch ex As Exception
