@@ -325,10 +325,10 @@ Public Class StrManip
         End Try
     End Function
     Function FNReadResource(ByVal strCode As String, ByVal Strlang As String, Optional ByVal strPurpose As String = "MSG") As String
-        Dim tempothread, curthd As CultureInfo
+        Dim ciOldCulture, ciOldUICulture As CultureInfo
         Dim strBaseName As String
-        tempothread = Threading.Thread.CurrentThread.CurrentCulture
-        curthd = Threading.Thread.CurrentThread.CurrentUICulture
+        ciOldCulture = Threading.Thread.CurrentThread.CurrentCulture
+        ciOldUICulture = Threading.Thread.CurrentThread.CurrentUICulture
         Try
 
             Threading.Thread.CurrentThread.CurrentCulture = CultureInfo.CreateSpecificCulture(Strlang)
@@ -370,8 +370,8 @@ Public Class StrManip
         Catch ex As Exception
             Throw
         Finally
-            Threading.Thread.CurrentThread.CurrentCulture = tempothread
-            Threading.Thread.CurrentThread.CurrentUICulture = curthd
+            Threading.Thread.CurrentThread.CurrentCulture = ciOldCulture
+            Threading.Thread.CurrentThread.CurrentUICulture = ciOldUICulture
         End Try
     End Function
 
