@@ -29,16 +29,16 @@ Public Class DAComCon_SeqCreator
     ''' </summary>
     Private Function FnFormatValue(ByVal intFormatDigit As Integer, ByVal intActualVal As Integer) As String
         Dim lngLoop As Integer
-        Dim strString As String
+        Dim strMask As String
         Dim strRet As String
         Try
-            strString = ""
+            strMask = ""
             ' Zero digits means no padding, so the plain number text is returned.
             If (intFormatDigit <> 0) Then
                 For lngLoop = 0 To (intFormatDigit - 1)
-                    strString = strString & "0"
+                    strMask = strMask & "0"
                 Next
-                strRet = Format(intActualVal, strString)
+                strRet = Format(intActualVal, strMask)
             Else
                 strRet = CType(intActualVal, String)
             End If
