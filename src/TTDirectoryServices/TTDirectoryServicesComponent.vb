@@ -17,11 +17,9 @@ Public Class TTDirectoryServicesComponent
                 strGroup = "user"
             End If
 
+            objEntry = Root.Children.Add(UserName, "user")
             If Not Password = "" Then
-                objEntry = Root.Children.Add(UserName, "user")
                 objEntry.Invoke("SetPassword", New Object() {Password})
-            ElseIf Password = "" Then
-                objEntry = Root.Children.Add(UserName, "user")
             End If
             objEntry.Invoke("Put", New Object() {"fullname", FullName})
             objEntry.Invoke("Put", New Object() {"Description", Description})
